@@ -140,6 +140,7 @@ Public Class SelsaVia
     Protected Overrides Sub OnStart(ByVal args() As String)
         ' ここにサービスを開始する処理を記述します。
         OnSStart()
+        OnManagerStart()
     End Sub
 
     ''' <summary> 
@@ -149,7 +150,8 @@ Public Class SelsaVia
     ''' <remarks></remarks> 
     Protected Overrides Sub OnStop()
         ' ここにサービスを停止する処理を記述します。
-        OnSStop()
+        If ServerStatus = 1 Then OnSStop()
+        OnManagerStop()
     End Sub
 
 
