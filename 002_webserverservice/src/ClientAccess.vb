@@ -268,6 +268,7 @@ Public Class ClientAccess
             If iEdPos <= 0 Then
                 iEdPos = InStr(iStPos + strSParam.Length + 1, CstrBuf, objMain.CPARAM)
             End If
+            If iEdPos <= 0 Then iEdPos = InStr(iStPos + strSParam.Length + 1, CstrBuf, vbNullChar) '受信データの終わり
             strBuf = Mid(CstrBuf, iStPos + strSParam.Length + 1, iEdPos - (iStPos + strSParam.Length + 1))
             FormRequest = System.Web.HttpUtility.UrlDecode(strBuf, System.Text.Encoding.GetEncoding("SHIFT_JIS"))
 
