@@ -1,6 +1,7 @@
 ' Stand-in for Windows' service control manager, which Mono does not provide on Linux: the members Form1 calls,
 ' running the service under mono-service, its host here. The exe's path is taken from the environment variable
-' named after the service; the lock file that mono-service keeps tells whether it runs. Compiled only off Windows.
+' named after the service; as the manager does, it starts the service in the system's folder (here "/"), not the exe's.
+' The lock file that mono-service keeps tells whether it runs. Compiled only off Windows.
 Imports System.IO
 Imports System.ServiceProcess
 
@@ -22,7 +23,7 @@ Public Class ServiceController
 
     Public Sub Start()
         Dim exe As String = Environment.GetEnvironmentVariable(ServiceName)
-        Process.Start("mono-service", "-l:""" & LockFile & """ -d:""" & Path.GetDirectoryName(exe) & """ """ & exe & """").WaitForExit()
+        Process.Start("mono-service", "-l:""" & LockFile & """ -d:/ """ & exe & """").WaitForExit()
     End Sub
 
     Public Sub [Stop]()

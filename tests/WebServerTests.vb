@@ -23,6 +23,8 @@ Public Class WebServerTests
         Assert.Contains("Content-Length: 10" & vbCrLf, reply)
         Assert.EndsWith(EndOfHeader & "こんにちは", reply)
         Assert.Equal("", GetPage("missing.htm"))
+        ' each finished request is let go of
+        Assert.True(WaitFor(Function() GetPage("hello.txt") <> "" And ClientAccesses.Count <= 2))
     End Sub
 
     <Fact>

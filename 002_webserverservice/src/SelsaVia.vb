@@ -74,7 +74,7 @@ Public Class SelsaVia
     Private Tlistener2 As TcpListener
     Public Continue2 As Boolean         'スレッドをACTのメインルーチンで制御する用
     Public ClientAccesses2 As ArrayList 'アクセスのたびに生成されるスレッドのための配列
-    Public XMLFileName As String = "config.xml"
+    Public XMLFileName As String = GetPathName() & "config.xml"
     Public PortNumber As Integer 'Webサーバのポートナンバー
     Public ServiceDir As String 'Webサーバが外部に公開するディレクトリ
 
@@ -252,6 +252,10 @@ Public Class SelsaVia
 
             'Listener中に次々に生成されるクライアントへの新しいスレッドを生成
             'ClientAccess.vb内で定義されるクラスを呼び出している
+            '終わったスレッドを配列から外す
+            For ClientAccessesIndex = ClientAccesses.Count - 1 To 0 Step -1
+                If Not ClientAccesses(ClientAccessesIndex).ClientThread.IsAlive Then ClientAccesses.RemoveAt(ClientAccessesIndex)
+            Next
             ClientAccessesIndex = ClientAccesses.Add(New ClientAccess(TcpCli, Me))
 
             ' 新しく生成されたスレッドをスタートさせる
@@ -278,6 +282,10 @@ Public Class SelsaVia
 
             'Listener中に次々に生成されるクライアントへの新しいスレッドを生成
             'ClientAccess.vb内で定義されるクラスを呼び出している
+            '終わったスレッドを配列から外す
+            For ClientAccessesIndex2 = ClientAccesses2.Count - 1 To 0 Step -1
+                If Not ClientAccesses2(ClientAccessesIndex2).ClientThread.IsAlive Then ClientAccesses2.RemoveAt(ClientAccessesIndex2)
+            Next
             ClientAccessesIndex2 = ClientAccesses2.Add(New ClientAccess(TcpCli2, Me))
 
             ' 新しく生成されたスレッドをスタートさせる
