@@ -5,10 +5,19 @@ Imports Mono.Data.Sqlite
 Public Class OleDbConnection
     Public Property ConnectionString As String
     Friend Connection As SqliteConnection
+    Friend ReadOnly Commands As New List(Of SqliteCommand)
 
     Public Sub Open()
         Connection = New SqliteConnection(ConnectionString)
         Connection.Open()
+    End Sub
+
+    ' SQLite keeps the file open while a command's statements are left; the provider's Close lets go of both.
+    Public Sub Close()
+        For Each command As SqliteCommand In Commands
+            command.Dispose()
+        Next
+        Connection.Close()
     End Sub
 End Class
 
@@ -17,6 +26,7 @@ Public Class OleDbCommand
 
     Public Sub New(ByVal sql As String, ByVal connection As OleDbConnection)
         Command = New SqliteCommand(sql, connection.Connection)
+        connection.Commands.Add(Command)
     End Sub
 End Class
 

@@ -48,6 +48,9 @@ Public Class WebServerTests
         Assert.EndsWith(EndOfHeader & "[1,Chai,<br>2,Chang,<br>]", GetPage("list.asp?table_name=Products"))
         Assert.EndsWith(EndOfHeader & "[]", GetPage("list.asp?table_name=Customers%5D"))
         Assert.EndsWith(EndOfHeader & "[]", GetPage("list.asp"))
+        Assert.Equal("", GetPage("list.asp?table_name=Orders"))
+        ' the database is closed after each page, found table or not
+        Assert.DoesNotContain("Northwind.mdb", Wire.Run("ls", "-l /proc/" & Process.GetCurrentProcess().Id & "/fd"))
     End Sub
 
     <Fact>

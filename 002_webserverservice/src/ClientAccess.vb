@@ -413,7 +413,11 @@ Public Class ClientAccess
         Dim tblDataBuf As DataTable
 
         'データセットにデータアダプターからセレクトしたデータをフィル
-        dbPDataAdapter.Fill(dstSelectData, "WebAppDataTable")
+        Try
+            dbPDataAdapter.Fill(dstSelectData, "WebAppDataTable")
+        Finally
+            cnnProviderSelect.Close()
+        End Try
         tblDataBuf = dstSelectData.Tables("WebAppDataTable")
 
         'データの出力
