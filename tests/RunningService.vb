@@ -1,4 +1,6 @@
 Imports System.IO
+Imports System.Net
+Imports System.Net.NetworkInformation
 Imports System.Net.Sockets
 Imports System.Text
 Imports System.Threading
@@ -42,16 +44,22 @@ Public Module Wire
     Public ReadOnly ShiftJis As Encoding = Encoding.GetEncoding("shift_jis")
 
     ''' <summary>Sends one request over TCP and reads the reply until the server closes the connection.</summary>
-    Public Function Send(ByVal port As Integer, ByVal request As String) As String
-        Return ShiftJis.GetString(SendBytes(port, ShiftJis.GetBytes(request)))
+    Public Function Send(ByVal port As Integer, ByVal request As String, Optional ByVal host As String = "127.0.0.1") As String
+        Return ShiftJis.GetString(SendBytes(port, ShiftJis.GetBytes(request), host))
     End Function
 
-    Public Function SendBytes(ByVal port As Integer, ByVal request() As Byte) As Byte()
-        Using client As New TcpClient("127.0.0.1", port), reply As New MemoryStream
+    Public Function SendBytes(ByVal port As Integer, ByVal request() As Byte, Optional ByVal host As String = "127.0.0.1") As Byte()
+        Using client As New TcpClient(host, port), reply As New MemoryStream
             client.GetStream().Write(request, 0, request.Length)
             client.GetStream().CopyTo(reply)
             Return reply.ToArray()
         End Using
+    End Function
+
+    ''' <summary>This machine's own address on its network, for a client that is not on the loopback.</summary>
+    Public Function NetworkAddress() As String
+        Return NetworkInterface.GetAllNetworkInterfaces().SelectMany(Function(n) n.GetIPProperties().UnicastAddresses).
+            First(Function(a) a.Address.AddressFamily = AddressFamily.InterNetwork And Not IPAddress.IsLoopback(a.Address)).Address.ToString()
     End Function
 
     Public Function Opens(ByVal port As Integer) As Boolean

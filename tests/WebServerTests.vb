@@ -28,17 +28,18 @@ Public Class WebServerTests
     End Sub
 
     <Fact>
-    Public Sub OtherFileComesBackAsItsRawBytes()
+    Public Sub OtherFileComesBackAsItsBytesAfterAHeader()
         Dim data As Byte() = {0, 1, 13, 10, 128, 255}
-        File.WriteAllBytes(Path.Combine(WebFolder, "data.bin"), data)
-        Assert.Equal(data, SendBytes(WebPort, ShiftJis.GetBytes("GET /data.bin HTTP/1.0" & EndOfHeader)))
+        File.WriteAllBytes(Path.Combine(WebFolder, "data.png"), data)
+        Dim header As String = "HTTP/1.0 200 OK" & vbCrLf & "Content-Length: 6" & vbCrLf & "Connection: close" & vbCrLf & "Content-Type: image/png" & EndOfHeader
+        Assert.Equal(ShiftJis.GetBytes(header).Concat(data), SendBytes(WebPort, ShiftJis.GetBytes("GET /data.png HTTP/1.0" & EndOfHeader)))
     End Sub
 
     <Fact>
-    Public Sub WebApp1ShowsAPostedFormWithNothingAfterIt()
+    Public Sub WebApp1ShowsAPostedFormWithNothingAfterItAsText()
         Save("form.asp", "<% webapp1 %>")
-        Dim reply As String = Send(WebPort, "POST /form.asp HTTP/1.0" & vbCrLf & "Content-Length: 24" & EndOfHeader & "param1=foo&param2=%82%B1")
-        Assert.EndsWith(EndOfHeader & "<b>foo<br>こ</b>", reply)
+        Dim reply As String = Send(WebPort, "POST /form.asp HTTP/1.0" & vbCrLf & "Content-Length: 24" & EndOfHeader & "param1=<i>&param2=%82%B1")
+        Assert.EndsWith(EndOfHeader & "<b>&lt;i&gt;<br>こ</b>", reply)
     End Sub
 
     <Fact>
@@ -60,8 +61,8 @@ Public Class WebServerTests
         Assert.Contains(vbCrLf & "Set-Cookie: ck_name=こんにちは&ck_name2=世界のみなさん" & vbCrLf, reply)
         Assert.EndsWith(EndOfHeader & "ab", reply)
         Save("show.aspx", "<% webapp4 %>")
-        reply = Send(WebPort, "GET /show.aspx HTTP/1.0" & vbCrLf & "Cookie: ck_name=こんにちは&ck_name2=世界のみなさん" & EndOfHeader)
-        Assert.EndsWith(EndOfHeader & "こんにちは<br>世界のみなさん", reply)
+        reply = Send(WebPort, "GET /show.aspx HTTP/1.0" & vbCrLf & "Cookie: ck_name=<i>こんにちは&ck_name2=世界のみなさん" & EndOfHeader)
+        Assert.EndsWith(EndOfHeader & "&lt;i&gt;こんにちは<br>世界のみなさん", reply)
     End Sub
 
     <Fact>
@@ -76,7 +77,8 @@ Public Class WebServerTests
     End Sub
 
     <Fact>
-    Public Sub ManagerPortStopsAndStartsTheWebServer()
+    Public Sub ManagerPortStopsAndStartsTheWebServerForThisMachineAlone()
+        Assert.Equal("", Send(ManagerPort, "SYSTEM_MESSAGE /stop/ ", NetworkAddress()))
         Assert.Contains("<status>1</status>", Send(ManagerPort, "SYSTEM_MESSAGE /getinfo/ "))
         Assert.Equal("開始しています", Send(ManagerPort, "SYSTEM_MESSAGE /start/ "))
         Assert.Equal("停止しました", Send(ManagerPort, "SYSTEM_MESSAGE /stop/ "))

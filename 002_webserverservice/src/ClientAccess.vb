@@ -100,6 +100,7 @@ Public Class ClientAccess
                     Case "htm", "html", "shtml", "asp", "aspx", "txt", "ini"
                         strReader = New StreamReader(strFilePath, System.Text.Encoding.Default)
                         CstrSendData = strReader.ReadToEnd()
+                        strReader.Close()
                         cookie_header = "" ' クッキーをもしあるならクリア
                         If strExtName = "shtml" Or strExtName = "asp" Or strExtName = "aspx" Then
                             WebAppExec() 'Webアプリがあれば実行
@@ -107,20 +108,26 @@ Public Class ClientAccess
                         CstrSendData = Add_Header(CstrSendData, strFilePath)
                         bytBuf = Encoding.Default.GetBytes(CstrSendData)
                         nStream.Write(bytBuf, 0, bytBuf.Length)
-                        strReader.Close()
                     Case Else
 
                         strBinRead = New BinaryReader(File.Open(strFilePath, FileMode.Open))
 
                         bytBinRead = strBinRead.ReadBytes(FileLen(strFilePath))
-                        nStream.Write(bytBinRead, 0, bytBinRead.Length)
                         strBinRead.Close()
+                        bytBuf = Encoding.Default.GetBytes("HTTP/1.0 200 OK" & objMain.CPARAM _
+                        & "Content-Length: " & bytBinRead.Length & objMain.CPARAM _
+                        & "Connection: close" & objMain.CPARAM _
+                        & "Content-Type: " & MimeMapping.GetMimeMapping(strFilePath) & objMain.CPARAM & objMain.CPARAM)
+                        nStream.Write(bytBuf, 0, bytBuf.Length)
+                        nStream.Write(bytBinRead, 0, bytBinRead.Length)
 
                 End Select
             Else
                 Select Case strCmdName
 
                     Case "SYSTEM_MESSAGE"
+                        ' 設定の書き換えと開始・停止は、このマシンのクライアントにだけ許す
+                        If Not Net.IPAddress.IsLoopback(CType(CliSock.Client.RemoteEndPoint, Net.IPEndPoint).Address) Then Exit Select
                         iStartPos = InStr(CstrBuf, "/")
                         strURI = Mid(CstrBuf, iStartPos + 1, InStr(iStartPos + 1, CstrBuf, "/") - iStartPos - 1)
 
@@ -201,8 +208,8 @@ Public Class ClientAccess
     Private Function Add_Header(ByVal strData As String, ByVal strFilePath As String) As String
         Add_Header = "HTTP/1.0 200 OK" & objMain.CPARAM _
         & "Server: .NET Web Server" & objMain.CPARAM _
-        & "Date: " & Format(Now, "R") & objMain.CPARAM _
-        & "Last-Modified: " & Format(File.GetLastWriteTime(strFilePath), "R") & objMain.CPARAM _
+        & "Date: " & Format(DateTime.UtcNow, "R") & objMain.CPARAM _
+        & "Last-Modified: " & Format(File.GetLastWriteTimeUtc(strFilePath), "R") & objMain.CPARAM _
         & "Content-Length: " & Encoding.Default.GetByteCount(strData) & objMain.CPARAM _
         & "Connection: close" & objMain.CPARAM _
         & "Content-Type: text/html; charset=shift_jis" & objMain.CPARAM
@@ -367,7 +374,7 @@ Public Class ClientAccess
     End Function
 
     Private Function WebApp1() As String
-        Return "<b>" & FormRequest("param1") & "<br>" & FormRequest("param2") & "</b>"
+        Return "<b>" & HttpUtility.HtmlEncode(FormRequest("param1")) & "<br>" & HttpUtility.HtmlEncode(FormRequest("param2")) & "</b>"
     End Function
     Private Function WebApp2() As String
         Dim dbProviderSelect As OleDbCommand
@@ -447,7 +454,7 @@ Public Class ClientAccess
     End Function
     Private Function WebApp4() As String
         ' クッキー呼び出し
-        Return CookieRequest("ck_name") & "<br>" & CookieRequest("ck_name2")
+        Return HttpUtility.HtmlEncode(CookieRequest("ck_name")) & "<br>" & HttpUtility.HtmlEncode(CookieRequest("ck_name2"))
 
     End Function
 End Class
