@@ -14,7 +14,7 @@ Public Class ClientAccess
     Public nStream As NetworkStream 'ネットワークストリーム
     Private CstrBuf As String
     Private CstrWebAppName As String
-    Private CstrParamName As String
+    Private CstrWebAppResult As String
     Private CstrURLstring As String
     Private CstrSendData As String
     Private objMain As SelsaVia
@@ -232,10 +232,10 @@ Public Class ClientAccess
             ' プロシージャ実行処理
 
             ' プロシージャ実行結果格納
-            CstrParamName = SelectWebApp(CstrWebAppName)
+            CstrWebAppResult = SelectWebApp(CstrWebAppName)
             ' 結果入れ替え
 
-            CstrSendData = Mid(CstrSendData, 1, iStartPos - 1) & CstrParamName & Mid(CstrSendData, InStr(iStartPos, CstrSendData, "%>") + 2)
+            CstrSendData = Mid(CstrSendData, 1, iStartPos - 1) & CstrWebAppResult & Mid(CstrSendData, InStr(iStartPos, CstrSendData, "%>") + 2)
             iStartPos = InStr(iStartPos, CstrSendData, "<%")
         End While
     End Sub
